@@ -178,6 +178,7 @@ Public Class clsRestore
             WriteSetupLog("I", "post Restored status API Time taken" & (sw.ElapsedMilliseconds / 1000) & "", "", "")
             ' Any status other than OK falls through to the Boolean default, False.
             If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
+                dataApiRequest.Value.Close()
                 Return True
             End If
 
@@ -366,6 +367,7 @@ Public Class clsRestore
             sw.Stop()
             WriteSetupLog("I", "post Restored timeStamp API Time taken" & (sw.ElapsedMilliseconds / 1000) & "", "", "")
             If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
+                dataApiRequest.Value.Close()
                 Return True
             End If
 
