@@ -52,6 +52,7 @@ Public Class clsRestore
                 If synClientapiRes.Key.StatusCode = HttpStatusCode.OK Then
                     strmRdr = synClientapiRes.Value
                     Dim sJSON As String = strmRdr.ReadToEnd
+                    strmRdr.Close()
                     WriteSetupLog("I", sJSON, "", "")
 
                     Dim jObj_app = JObject.Parse(sJSON)
@@ -92,6 +93,7 @@ Public Class clsRestore
             If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
                 Dim strmRdr As StreamReader = dataApiRequest.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
+                strmRdr.Close()
 
                 Dim jObject As JArray = JArray.Parse(sJSON)
                 ' The raw array is written to disk before the items are read, so the file exists
@@ -139,6 +141,7 @@ Public Class clsRestore
             If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
                 Dim strmRdr As StreamReader = dataApiRequest.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
+                strmRdr.Close()
 
                 Dim jObject As JArray = JArray.Parse(sJSON)
 
@@ -197,6 +200,7 @@ Public Class clsRestore
             If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
                 Dim strmRdr As StreamReader = dataApiRequest.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
+                strmRdr.Close()
 
                 Dim jObject_app As JObject = JObject.Parse(sJSON)
                 ' A missing dbInfo object raises a null reference, which the catch logs as server
@@ -230,6 +234,7 @@ Public Class clsRestore
             If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
                 Dim strmRdr As StreamReader = dataApiRequest.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
+                strmRdr.Close()
 
                 Dim jObject_app As JObject = JObject.Parse(sJSON)
                 initRestore = CLng(jObject_app.Item("requestId"))
@@ -256,6 +261,7 @@ Public Class clsRestore
             If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
                 Dim strmRdr As StreamReader = dataApiRequest.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
+                strmRdr.Close()
 
                 Dim jObject_app As JObject = JObject.Parse(sJSON)
 
@@ -318,6 +324,7 @@ Public Class clsRestore
             If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
                 Dim strmRdr As StreamReader = dataApiRequest.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
+                strmRdr.Close()
                 Dim jObject_app As JObject = JObject.Parse(sJSON)
 
                 downUrl = CStr(jObject_app.Item("downloadUrl"))

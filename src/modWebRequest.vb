@@ -32,7 +32,7 @@ Module modWebRequest
         stCode = CStr(0)
         Dim request As Net.HttpWebRequest
         Dim response As Net.HttpWebResponse
-        Dim textEncoding As New System.Text.ASCIIEncoding()
+        Dim textEncoding As New System.Text.UTF8Encoding()
         Dim reader As StreamReader
         Dim responseTimer As Stopwatch
 
@@ -68,8 +68,7 @@ Module modWebRequest
                     request.ContentType = "application/xml"
                 End If
 
-                ' ASCII turns each non-ASCII character into '?', so the byte count equals the
-                ' character count.
+                ' UTF-8 keeps every character, so the byte count can exceed the character count.
                 Dim byte1 As Byte() = textEncoding.GetBytes(POSTdata)
                 ' The length must be set before the request stream is opened.
                 request.ContentLength = byte1.Length
@@ -93,7 +92,7 @@ Module modWebRequest
 
             Return New KeyValuePair(Of Object, StreamReader)(response, reader)
 
-        Catch ex As Net.WebException
+        Catch ex As Net.WebException When ex.Status <> Net.WebExceptionStatus.Timeout
             writeLog.WriteSetupLog("I", ex.ToString)
             If (ex.Status = System.Net.WebExceptionStatus.ProtocolError) Then
                 ' A protocol error carries the server's reply, so its status code is recorded.
@@ -101,6 +100,7 @@ Module modWebRequest
                 stCode = CStr(CInt(err.StatusCode))
                 Console.Write("Errorcode: {0}", err.StatusDescription)
                 Console.Write("Errorcode: {0}", CInt(err.StatusCode))
+                err.Close()
 
             Else
                 Console.Write("Error: {0}", ex.Status)

@@ -18,9 +18,9 @@ Public Class RestoreTests
         Return "http://127.0.0.1:" & port
     End Function
 
-    Private Shared Function Connect(Optional product As String = "Retail", Optional token As String = "token-1001", Optional server As String = Nothing) As clsRestore
+    Private Shared Function Connect(Optional product As String = "Retail", Optional token As String = "token-1001", Optional server As String = Nothing, Optional custid As Integer = 1001) As clsRestore
         server = If(server, url)
-        Return New clsRestore(product, 1001, token, server & "/api/##custid##", server & "/sync/##prod##", "dev")
+        Return New clsRestore(product, custid, token, server & "/api/##custid##", server & "/sync/##prod##", "dev")
     End Function
 
     ''' <summary>Starts a restore request and polls it until its files are ready.</summary>
@@ -112,5 +112,8 @@ Public Class RestoreTests
         Dim dbs = restore.getDatabaseList("5.2.1", Path.GetTempPath())
         Assert.False(restore.postRestoredtimeStamp(id, New List(Of String) From {"100", "200"}, dbs))
         Assert.True(restore.postRestoredtimeStamp(id, New List(Of String) From {"100", "200", "300"}, dbs))
+        ' A database name outside ASCII reaches the server as it is.
+        Dim cafe = Connect(token:="token-1002", custid:=1002)
+        Assert.True(cafe.postRestoredtimeStamp(ReadyRequest(cafe), New List(Of String) From {"100"}, cafe.getDatabaseList("5.1.0", Path.GetTempPath())))
     End Sub
 End Class
