@@ -89,19 +89,19 @@ Public Class clsRestore
             sw.Start()
 
             Dim returnList As New List(Of DbList)()
-            Dim dataApiRequest = connectWebRequest(requestUrl, "GET", "", auth_api_key, "xml")
-            If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
-                Dim strmRdr As StreamReader = dataApiRequest.Value
+            Dim dataApiResponse = connectWebRequest(requestUrl, "GET", "", auth_api_key, "xml")
+            If dataApiResponse.Key.StatusCode = HttpStatusCode.OK Then
+                Dim strmRdr As StreamReader = dataApiResponse.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
                 strmRdr.Close()
 
-                Dim jObject As JArray = JArray.Parse(sJSON)
+                Dim jsonArray As JArray = JArray.Parse(sJSON)
                 ' The raw array is written to disk before the items are read, so the file exists
                 ' even if reading an item fails later. The file name is appended after a
                 ' backslash.
-                System.IO.File.WriteAllText(installationPath + "\dblist.json", JsonConvert.SerializeObject(jObject))
+                System.IO.File.WriteAllText(installationPath + "\dblist.json", JsonConvert.SerializeObject(jsonArray))
 
-                For Each item As JToken In jObject
+                For Each item As JToken In jsonArray
                     Dim dbList As New DbList
                     dbList.DBName = CStr(item.Item("dbName"))
                     dbList.DBType = CStr(item.Item("type"))
@@ -137,18 +137,18 @@ Public Class clsRestore
             sw.Start()
             Dim requestUrl As String = serverpath + "/restore/user/" + customerId + "/product/" + productName + "/tran-years?appVersion=" + setup_file_version
 
-            Dim dataApiRequest = connectWebRequest(requestUrl, "GET", "", auth_api_key, "xml")
-            If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
-                Dim strmRdr As StreamReader = dataApiRequest.Value
+            Dim dataApiResponse = connectWebRequest(requestUrl, "GET", "", auth_api_key, "xml")
+            If dataApiResponse.Key.StatusCode = HttpStatusCode.OK Then
+                Dim strmRdr As StreamReader = dataApiResponse.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
                 strmRdr.Close()
 
-                Dim jObject As JArray = JArray.Parse(sJSON)
+                Dim jsonArray As JArray = JArray.Parse(sJSON)
 
                 Dim i As Integer = 0
                 ' An empty array adds nothing. A non-OK status also returns the empty list.
-                Do Until i > jObject.Count - 1
-                    returnList.Add(CStr(jObject.Item(i)))
+                Do Until i > jsonArray.Count - 1
+                    returnList.Add(CStr(jsonArray.Item(i)))
                     i += 1
                 Loop
             End If
@@ -176,12 +176,12 @@ Public Class clsRestore
             jsonInpData("status") = status
             jsonInpData("remarks") = remarks
 
-            Dim dataApiRequest = connectWebRequest(requestUrl, "POST", jsonInpData.ToString, auth_api_key, "json")
+            Dim dataApiResponse = connectWebRequest(requestUrl, "POST", jsonInpData.ToString, auth_api_key, "json")
             sw.Stop()
             WriteSetupLog("I", "post Restored status API Time taken" & (sw.ElapsedMilliseconds / 1000) & "", "", "")
             ' Any status other than OK falls through to the Boolean default, False.
-            If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
-                dataApiRequest.Value.Close()
+            If dataApiResponse.Key.StatusCode = HttpStatusCode.OK Then
+                dataApiResponse.Value.Close()
                 Return True
             End If
 
@@ -196,9 +196,9 @@ Public Class clsRestore
 
             Dim sw As New Stopwatch()
             sw.Start()
-            Dim dataApiRequest = connectWebRequest(requestUrl, "GET", "", auth_api_key, "json")
-            If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
-                Dim strmRdr As StreamReader = dataApiRequest.Value
+            Dim dataApiResponse = connectWebRequest(requestUrl, "GET", "", auth_api_key, "json")
+            If dataApiResponse.Key.StatusCode = HttpStatusCode.OK Then
+                Dim strmRdr As StreamReader = dataApiResponse.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
                 strmRdr.Close()
 
@@ -230,9 +230,9 @@ Public Class clsRestore
             Dim jsonReq As New JObject
             jsonReq("reason") = reason
 
-            Dim dataApiRequest = connectWebRequest(requestUrl, "POST", jsonReq.ToString, auth_api_key, "json")
-            If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
-                Dim strmRdr As StreamReader = dataApiRequest.Value
+            Dim dataApiResponse = connectWebRequest(requestUrl, "POST", jsonReq.ToString, auth_api_key, "json")
+            If dataApiResponse.Key.StatusCode = HttpStatusCode.OK Then
+                Dim strmRdr As StreamReader = dataApiResponse.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
                 strmRdr.Close()
 
@@ -256,10 +256,10 @@ Public Class clsRestore
             Dim sw As New Stopwatch()
             sw.Start()
             Dim requestUrl As String = serverpath + "/restore/user/" + customerId + "/product/" + productName + "/request/" & CStr(requestid)
-            Dim dataApiRequest = connectWebRequest(requestUrl, "GET", "", auth_api_key, "xml")
+            Dim dataApiResponse = connectWebRequest(requestUrl, "GET", "", auth_api_key, "xml")
             ' On a non-OK status the result is the default pair (False, Nothing).
-            If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
-                Dim strmRdr As StreamReader = dataApiRequest.Value
+            If dataApiResponse.Key.StatusCode = HttpStatusCode.OK Then
+                Dim strmRdr As StreamReader = dataApiResponse.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
                 strmRdr.Close()
 
@@ -320,9 +320,9 @@ Public Class clsRestore
         Try
             Dim sw As New Stopwatch()
             sw.Start()
-            Dim dataApiRequest = connectWebRequest(serverpath + "/restore/user/" + customerId + "/product/" + productName + "/request/" & CStr(requestid) & "/file/" + id + "/url", "GET", "", auth_api_key, "xml")
-            If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
-                Dim strmRdr As StreamReader = dataApiRequest.Value
+            Dim dataApiResponse = connectWebRequest(serverpath + "/restore/user/" + customerId + "/product/" + productName + "/request/" & CStr(requestid) & "/file/" + id + "/url", "GET", "", auth_api_key, "xml")
+            If dataApiResponse.Key.StatusCode = HttpStatusCode.OK Then
+                Dim strmRdr As StreamReader = dataApiResponse.Value
                 Dim sJSON As String = strmRdr.ReadToEnd
                 strmRdr.Close()
                 Dim jObject_app As JObject = JObject.Parse(sJSON)
@@ -370,11 +370,11 @@ Public Class clsRestore
                     )
             WriteSetupLog("I", "JSON Data " + jsonreq.ToString, "", "")
 
-            Dim dataApiRequest = connectWebRequest(requestUrl, "PUT", jsonreq.ToString, auth_api_key, "json")
+            Dim dataApiResponse = connectWebRequest(requestUrl, "PUT", jsonreq.ToString, auth_api_key, "json")
             sw.Stop()
             WriteSetupLog("I", "post Restored timeStamp API Time taken" & (sw.ElapsedMilliseconds / 1000) & "", "", "")
-            If dataApiRequest.Key.StatusCode = HttpStatusCode.OK Then
-                dataApiRequest.Value.Close()
+            If dataApiResponse.Key.StatusCode = HttpStatusCode.OK Then
+                dataApiResponse.Value.Close()
                 Return True
             End If
 

@@ -14,7 +14,7 @@ Module modWebRequest
     Public auth_api_key As String
     Public serverpath As String
     Public websyncPath As String
-    Public Cp_envirnment As String
+    Public Cp_environment As String
 
     Public restorePartString As String
     Public stCode As String
@@ -69,11 +69,11 @@ Module modWebRequest
                 End If
 
                 ' UTF-8 keeps every character, so the byte count can exceed the character count.
-                Dim byte1 As Byte() = textEncoding.GetBytes(POSTdata)
+                Dim postBytes As Byte() = textEncoding.GetBytes(POSTdata)
                 ' The length must be set before the request stream is opened.
-                request.ContentLength = byte1.Length
+                request.ContentLength = postBytes.Length
                 Dim newStream As Stream = request.GetRequestStream()
-                newStream.Write(byte1, 0, byte1.Length)
+                newStream.Write(postBytes, 0, postBytes.Length)
                 newStream.Close()
 
             End If
