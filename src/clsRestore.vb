@@ -18,9 +18,9 @@ Public Class clsRestore
             api_token = apitoken
             ' The key is built before the paths. If key generation throws, the catch below logs
             ' it, and serverpath and websyncPath stay unset.
-            auth_api_key = generateAPIkey(CLng(customerId), api_token, product, env)
-            serverpath = spath.Replace("##CUSTID##".ToLower(), CStr(Custid))
-            websyncPath = wpath.Replace("##PROD##".ToLower(), product)
+            auth_api_key = generateAPIkey(Custid, api_token, product, env)
+            serverpath = spath.Replace("##custid##", CStr(Custid))
+            websyncPath = wpath.Replace("##prod##", product)
         Catch ex As Exception
             WriteSetupLog("E", ex.Message, "", "")
         End Try
@@ -109,10 +109,9 @@ Public Class clsRestore
                     ' The flag is kept as text, not converted to Boolean.
                     dbList.Is_Dynamic = CStr(item.Item("isDynamic"))
                     dbList.tranYears = New List(Of String)
-                    Dim trans As JArray = New JArray()
                     ' Each item must carry a tranYears array. Without it, the loop throws, the
                     ' whole list is dropped, and only the error is logged.
-                    trans = item.Item("tranYears")
+                    Dim trans As JArray = item.Item("tranYears")
                     For Each tran As JToken In trans
                         dbList.tranYears.Add(CStr(tran))
                     Next
@@ -304,8 +303,7 @@ Public Class clsRestore
             ' {"user":42,"apiToken":"abc","product":"pos"}.
             Dim jsonstr As String = "{""user"":" + CStr(custId) + ",""apiToken"":""" + apitoken + """,""product"":""" + prodName + """}"
             ' env is passed through as the encryption tag.
-            Dim retValue As String = solbeniaBlowFishEncFromLic.getBlowFishValue("E", jsonstr, env)
-            Return retValue
+            Return solbeniaBlowFishEncFromLic.getBlowFishValue("E", jsonstr, env)
         Catch ex As Exception
             WriteSetupLog("E", ex.Message, "", "")
         End Try
@@ -364,7 +362,7 @@ Public Class clsRestore
             Next
 
 
-            Dim jsonreq As Object = New JObject(
+            Dim jsonreq As New JObject(
                   New JProperty("dbSyncTs", dbSyncTs),
                   New JProperty("syncTimestamp", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
                     )

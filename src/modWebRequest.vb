@@ -29,7 +29,7 @@ Module modWebRequest
 
         ' Reset so that a failure with no HTTP reply leaves the code as "0" rather than the
         ' previous call's status.
-        stCode = CStr(0)
+        stCode = "0"
         Dim request As Net.HttpWebRequest
         Dim response As Net.HttpWebResponse
         Dim textEncoding As New System.Text.UTF8Encoding()
@@ -42,7 +42,7 @@ Module modWebRequest
         System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf ValidateRemoteCertificate)
 
         Try
-            request = CType(Net.WebRequest.Create((URL)), System.Net.HttpWebRequest)
+            request = CType(Net.WebRequest.Create(URL), System.Net.HttpWebRequest)
             writeLog.WriteSetupLog("I", "URL - " & URL & vbCrLf & "JSON - " & POSTdata)
             writeLog.WriteSetupLog("I", "API KEY - ********")
 
