@@ -23,7 +23,7 @@ Public Class RestoreTests
         Return New clsRestore(product, custid, token, server & "/api/##custid##", server & "/sync/##prod##", "dev")
     End Function
 
-    ''' <summary>Starts a restore request and polls it until its files are ready.</summary>
+    ''' <summary>Starts a restore request and polls it once; the stand-in has its files ready after that poll.</summary>
     Private Shared Function ReadyRequest(restore As clsRestore) As Integer
         Dim id = CInt(restore.initRestore("5.2.1", "test"))
         Assert.Equal(New KeyValuePair(Of Boolean, String)(False, "pending"), restore.checkRestoreBackupSts(id))
